@@ -2450,13 +2450,13 @@ Public Class Calculator
         channelAddResults.Efficiency = Math.Round(10 ^ (-1 / lineReg.Slope) - 1, 3)
         ' The correlation and efficiency checks run only when no calibrator repeat had an
         ' undetermined Ct; in that case the pass flag from CheckCalibratorsRegression is
-        ' returned. When kFailure is already True, the checks are skipped and True is returned
-        ' unchanged.
+        ' returned. When kFailure is already True, the checks are skipped and False is
+        ' returned, so no control or sample is computed from the line.
         If (kFailure = False) Then
-            kFailure = CheckCalibratorsRegression(lineReg, serieValues, resultsData)
+            kFailure = Not CheckCalibratorsRegression(lineReg, serieValues, resultsData)
         End If
 
-        Return kFailure
+        Return Not kFailure
 
     End Function
 

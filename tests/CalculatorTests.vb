@@ -72,6 +72,10 @@ Public Class CalculatorTests
         For Each repeat As EndResult In result.ReagentResults("K2")
             Run.AssertMessage(repeat, True, "CalibratorFailureMessage")
         Next
+        ' The failed calibration computes no control from either line, the intact yellow one too.
+        Dim pc1 As EndResult = result.ReagentResults("PC1")(0)
+        Assert.False(Run.Digital(pc1, "ResME").IsError)
+        Assert.True(Double.IsNaN(pc1.AdditionalResults("cDNA_HCV")))
     End Sub
 
     <Fact>
