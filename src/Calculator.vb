@@ -1316,16 +1316,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
                     ' cDNA values are written for every entry, as NaN when not computed.
@@ -1374,16 +1374,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
                     If (resultItem.AdditionalResults.ContainsKey("cDNA_HCV")) Then
@@ -1430,16 +1430,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
                     If (resultItem.AdditionalResults.ContainsKey("cDNA_HCV")) Then
@@ -1486,16 +1486,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
 
@@ -1543,16 +1543,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
                     If (resultItem.AdditionalResults.ContainsKey("cDNA_HCV")) Then
@@ -1600,16 +1600,16 @@ Public Class Calculator
                     endResults.Add(resultItem)
                     If Not (element.ResME Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResME")) Then
-                            resultItem.TestResults("ResME") = CType(element.ResME, CalculationLib.TestResult)
+                            resultItem.TestResults("ResME") = element.ResME
                         Else
-                            resultItem.TestResults.Add("ResME", CType(element.ResME, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResME", element.ResME)
                         End If
                     End If
                     If Not (element.ResCopies Is Nothing) Then
                         If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                            resultItem.TestResults("ResCopies") = CType(element.ResCopies, CalculationLib.TestResult)
+                            resultItem.TestResults("ResCopies") = element.ResCopies
                         Else
-                            resultItem.TestResults.Add("ResCopies", CType(element.ResCopies, CalculationLib.TestResult))
+                            resultItem.TestResults.Add("ResCopies", element.ResCopies)
                         End If
                     End If
 
@@ -1657,16 +1657,16 @@ Public Class Calculator
                 resultContext.SamplesResults.Add(resultItem)
                 If Not (calculationResult.Samples(index).ResME Is Nothing) Then
                     If (resultItem.TestResults.ContainsKey("ResME")) Then
-                        resultItem.TestResults("ResME") = CType(calculationResult.Samples(index).ResME, CalculationLib.TestResult)
+                        resultItem.TestResults("ResME") = calculationResult.Samples(index).ResME
                     Else
-                        resultItem.TestResults.Add("ResME", CType(calculationResult.Samples(index).ResME, CalculationLib.TestResult))
+                        resultItem.TestResults.Add("ResME", calculationResult.Samples(index).ResME)
                     End If
                 End If
                 If Not (calculationResult.Samples(index).ResCopies Is Nothing) Then
                     If (resultItem.TestResults.ContainsKey("ResCopies")) Then
-                        resultItem.TestResults("ResCopies") = CType(calculationResult.Samples(index).ResCopies, CalculationLib.TestResult)
+                        resultItem.TestResults("ResCopies") = calculationResult.Samples(index).ResCopies
                     Else
-                        resultItem.TestResults.Add("ResCopies", CType(calculationResult.Samples(index).ResCopies, CalculationLib.TestResult))
+                        resultItem.TestResults.Add("ResCopies", calculationResult.Samples(index).ResCopies)
                     End If
                 End If
                 If (resultItem.AdditionalResults.ContainsKey("cDNA_HCV")) Then
