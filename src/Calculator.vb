@@ -1848,16 +1848,16 @@ Public Class Calculator
             End If
 
             ' получение параметров регрессии
-            Dim RegressionParamsGreenChannelWasGot As Boolean = GetRegressionParams(K_Failure, greenLR, SerieValues, CalculatorEndResult, CalculatorEndResult.Graphs.GreenCalibration.CalibrationLine, CalculatorEndResult.AdditionalResults.Mixes.Mix1.Channels.Green)
+            Dim IsRegressionsRight As Boolean = GetRegressionParams(K_Failure, greenLR, SerieValues, CalculatorEndResult, CalculatorEndResult.Graphs.GreenCalibration.CalibrationLine, CalculatorEndResult.AdditionalResults.Mixes.Mix1.Channels.Green)
             ' And rather than AndAlso, so the yellow call always runs. It fills the yellow
             ' calibration line with its K, B, correlation and efficiency, and runs the yellow
             ' checks, even when the green call returned False.
-            RegressionParamsGreenChannelWasGot = RegressionParamsGreenChannelWasGot And GetRegressionParams(K_Failure, yellowLR, SerieValues, CalculatorEndResult, CalculatorEndResult.Graphs.YellowCalibration.CalibrationLine, CalculatorEndResult.AdditionalResults.Mixes.Mix1.Channels.Yellow)
+            IsRegressionsRight = IsRegressionsRight And GetRegressionParams(K_Failure, yellowLR, SerieValues, CalculatorEndResult, CalculatorEndResult.Graphs.YellowCalibration.CalibrationLine, CalculatorEndResult.AdditionalResults.Mixes.Mix1.Channels.Yellow)
             Dim RepeatExists As Boolean
             ' RepeatExists is True when the combined flag is True and K1 or K2 has one result
             ' or fewer. Evaluating Length then needs both calibrator result arrays to exist.
             ' OrElse skips the Length checks when the flag is False.
-            If Not RegressionParamsGreenChannelWasGot OrElse (CalculatorEndResult.Reagents.K1.Length > 1 AndAlso CalculatorEndResult.Reagents.K2.Length > 1) Then
+            If Not IsRegressionsRight OrElse (CalculatorEndResult.Reagents.K1.Length > 1 AndAlso CalculatorEndResult.Reagents.K2.Length > 1) Then
                 RepeatExists = False
             Else
                 RepeatExists = True
@@ -1873,7 +1873,7 @@ Public Class Calculator
             If Not (FilteredRunResults.Reagents.Kminus Is Nothing) Then
                 ReDim CalculatorEndResult.Reagents.Kminus(FilteredRunResults.Reagents.Kminus.Length - 1)
                 For j = 0 To FilteredRunResults.Reagents.Kminus.Length - 1
-                    CalculatorEndResult.Reagents.Kminus(j) = CalculateKminus(FilteredRunResults.Reagents.Kminus(j), greenLR, yellowLR, RegressionParamsGreenChannelWasGot, SerieValues)
+                    CalculatorEndResult.Reagents.Kminus(j) = CalculateKminus(FilteredRunResults.Reagents.Kminus(j), greenLR, yellowLR, IsRegressionsRight, SerieValues)
                 Next
             End If
 
@@ -1883,7 +1883,7 @@ Public Class Calculator
             ReDim CalculatorEndResult.Reagents.Bminus(FilteredRunResults.Reagents.Bminus.Length - 1)
             ' цикл по отрицательным контролям В-
             For j = 0 To FilteredRunResults.Reagents.Bminus.Length - 1
-                CalculatorEndResult.Reagents.Bminus(j) = CalculateBminus(FilteredRunResults.Reagents.Bminus(j), greenLR, yellowLR, RegressionParamsGreenChannelWasGot, SerieValues)
+                CalculatorEndResult.Reagents.Bminus(j) = CalculateBminus(FilteredRunResults.Reagents.Bminus(j), greenLR, yellowLR, IsRegressionsRight, SerieValues)
             Next
 
             ' PC1 and PC2 share CalculatePC and differ only in the range they are checked
@@ -1891,13 +1891,13 @@ Public Class Calculator
             ReDim CalculatorEndResult.Reagents.PC1(FilteredRunResults.Reagents.PC1.Length - 1)
             ' цикл по положительным контролям ПК1
             For j = 0 To FilteredRunResults.Reagents.PC1.Length - 1
-                CalculatorEndResult.Reagents.PC1(j) = CalculatePC(FilteredRunResults.Reagents.PC1(j), greenLR, yellowLR, RegressionParamsGreenChannelWasGot, SerieValues, SerieValues.PC1min, SerieValues.PC1max)
+                CalculatorEndResult.Reagents.PC1(j) = CalculatePC(FilteredRunResults.Reagents.PC1(j), greenLR, yellowLR, IsRegressionsRight, SerieValues, SerieValues.PC1min, SerieValues.PC1max)
             Next
 
             ReDim CalculatorEndResult.Reagents.PC2(FilteredRunResults.Reagents.PC2.Length - 1)
             ' цикл по положительным контролям ПК2
             For j = 0 To FilteredRunResults.Reagents.PC2.Length - 1
-                CalculatorEndResult.Reagents.PC2(j) = CalculatePC(FilteredRunResults.Reagents.PC2(j), greenLR, yellowLR, RegressionParamsGreenChannelWasGot, SerieValues, SerieValues.PC2min, SerieValues.PC2max)
+                CalculatorEndResult.Reagents.PC2(j) = CalculatePC(FilteredRunResults.Reagents.PC2(j), greenLR, yellowLR, IsRegressionsRight, SerieValues, SerieValues.PC2min, SerieValues.PC2max)
             Next
 
             ' Samples always exists here, because Calculate ReDims it even for zero samples;
@@ -1905,7 +1905,7 @@ Public Class Calculator
             ReDim CalculatorEndResult.Samples(FilteredRunResults.Samples.Length - 1)
             ' цикл по образцам
             For i = 0 To FilteredRunResults.Samples.Length - 1
-                CalculatorEndResult.Samples(i) = CalculateSampleResult(FilteredRunResults.Samples(i), greenLR, yellowLR, RegressionParamsGreenChannelWasGot, SerieValues)
+                CalculatorEndResult.Samples(i) = CalculateSampleResult(FilteredRunResults.Samples(i), greenLR, yellowLR, IsRegressionsRight, SerieValues)
             Next
 
             Return CalculatorEndResult
