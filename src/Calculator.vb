@@ -1853,17 +1853,17 @@ Public Class Calculator
             ' calibration line with its K, B, correlation and efficiency, and runs the yellow
             ' checks, even when the green call returned False.
             IsRegressionsRight = IsRegressionsRight And GetRegressionParams(K_Failure, yellowLR, SerieValues, CalculatorEndResult, CalculatorEndResult.Graphs.YellowCalibration.CalibrationLine, CalculatorEndResult.AdditionalResults.Mixes.Mix1.Channels.Yellow)
-            Dim RepeatExists As Boolean
-            ' RepeatExists is True when the combined flag is True and K1 or K2 has one result
+            Dim RepeatMissing As Boolean
+            ' RepeatMissing is True when the combined flag is True and K1 or K2 has one result
             ' or fewer. Evaluating Length then needs both calibrator result arrays to exist.
             ' OrElse skips the Length checks when the flag is False.
             If Not IsRegressionsRight OrElse (CalculatorEndResult.Reagents.K1.Length > 1 AndAlso CalculatorEndResult.Reagents.K2.Length > 1) Then
-                RepeatExists = False
+                RepeatMissing = False
             Else
-                RepeatExists = True
+                RepeatMissing = True
             End If
             ' This message replaces any run comment set by the calibration steps above.
-            If (RepeatExists) Then
+            If (RepeatMissing) Then
                 CalculatorEndResult.RunStatus = E_RunStatus.Error
                 CalculatorEndResult.RunComment1 = SerieValues.CalibratorRepeatsMessageEng
                 CalculatorEndResult.RunComment2 = SerieValues.CalibratorRepeatsMessageRus
