@@ -2779,10 +2779,10 @@ Public Class Calculator
         ' GetFields without binding flags returns the public fields of ReagentsData. TryCast
         ' gives Nothing both for a field of another type and for an array that was never
         ' assigned, so reagents absent from the run are skipped.
-        Dim runType As Type = FilteredRunResults.Reagents.GetType
-        Dim runTypeFields() As System.Reflection.FieldInfo = runType.GetFields()
+        Dim reagentsType As Type = FilteredRunResults.Reagents.GetType
+        Dim reagentsFields() As System.Reflection.FieldInfo = reagentsType.GetFields()
 
-        For Each field As System.Reflection.FieldInfo In runTypeFields
+        For Each field As System.Reflection.FieldInfo In reagentsFields
             Dim measureDataList() As MeasureData
             measureDataList = TryCast(field.GetValue(FilteredRunResults.Reagents), MeasureData())
             If Not (measureDataList Is Nothing) Then
